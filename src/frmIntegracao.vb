@@ -12,10 +12,9 @@ Public Class frmIntegracao
     Public quit As Boolean = False
     Dim strSQL As String = ""
     ''' <summary>
-    ''' Root for Logs, "XMLs Importar" and "XMLs Importados". The file copy in importarChaves
-    ''' depends on it having exactly three segments.
+    ''' Root for Logs, "XMLs Importar" and "XMLs Importados", from the setting caminho.
     ''' </summary>
-    Dim caminho As String = "C:\SIM\rotinaxml"
+    Dim caminho As String = ConfigurationManager.AppSettings("caminho")
     Dim listaLicenciados As New Dictionary(Of Integer, String)
     Dim listaNomeLicenciados As New Dictionary(Of Integer, String)
     Dim listaCNPJLicenciados As New Dictionary(Of Integer, String)
@@ -77,7 +76,7 @@ Public Class frmIntegracao
             ' A failure while reading the folder is logged, but keys already queued in chaves_xml
             ' are still processed.
             Try
-                importarChaves()
+                importarChaves(arquivo)
                 incrementaLog(arquivo, "[" & Now & "] Arquivos importados com sucesso" & vbCrLf)
 
             Catch ex As Exception
@@ -178,16 +177,15 @@ Public Class frmIntegracao
                         End Try
                     End If
 
-                    If notaFiscal.cnpjDest Like "9999*" Then
-                        ' getMaiorExp is read once per licensee and importarXML receives maiorExp,
-                        ' so the counter is moved past each 9999 inscription used in this run.
-                        maiorExp += 1
-                    End If
-
                     ' transformar erp interno para o sim
                     incrementaLog(arquivo, "[" & Now & "] XML processado." & vbCrLf)
 
                     If Not notaFiscal Is Nothing Then
+                        If notaFiscal.cnpjDest Like "9999*" Then
+                            ' getMaiorExp is read once per licensee and importarXML receives maiorExp,
+                            ' so the counter is moved past each 9999 inscription used in this run.
+                            maiorExp += 1
+                        End If
                         If notaFiscal.itens.Count > 0 Then
                             invoiceMaster = getNotaDTOFromXML(notaFiscal, licenciado.Value)
                             If Not invoiceMaster Is Nothing Then
@@ -777,7 +775,7 @@ Public Class frmIntegracao
     ''' Importados\yyyyMM" by emission month. An exception from any file is rethrown and stops the
     ''' remaining files, which stay in the folder for the next run.
     ''' </summary>
-    Sub importarChaves()
+    Sub importarChaves(arquivo As String)
         Using conexao As NpgsqlConnection = ConexaoDB.GetConnection
 
             conexao.Open()
@@ -906,7 +904,7 @@ Public Class frmIntegracao
                         licensed_id = getLicensedIdFromCnpj(cnpjFilial, conexao)
                         devolucao = "t"
                         If licensed_id <= 0 Then
-                            incrementaLog(arquivoImportar, "[" & Now & "] Cnpj não encontrado: " & cnpjEmpresa & " na chave: " & chave & vbCrLf)
+                            incrementaLog(arquivo, "[" & Now & "] Cnpj não encontrado: " & cnpjEmpresa & " na chave: " & chave & vbCrLf)
                             Continue For
                         End If
                     End If
@@ -935,11 +933,7 @@ Public Class frmIntegracao
 
                         End Try
 
-                        ' The file name is taken as the fifth segment of the path, which holds
-                        ' only while caminho has three segments. "C:\SIM\rotinaxml\XMLs
-                        ' Importar\a.xml" splits into C:, SIM, rotinaxml, XMLs Importar, a.xml. A
-                        ' deeper or shallower caminho copies under the wrong name or throws.
-                        System.IO.File.Copy(arquivoImportar, caminho & "\XMLs Importados\" & ano_mes & "\" & Split(arquivoImportar, "\")(4), True)
+                        System.IO.File.Copy(arquivoImportar, caminho & "\XMLs Importados\" & ano_mes & "\" & Path.GetFileName(arquivoImportar), True)
 
                         System.IO.File.Delete(arquivoImportar)
                     Catch ex As Exception
@@ -947,7 +941,7 @@ Public Class frmIntegracao
                         ' already stored key, and the file is moved anyway. Other errors leave it
                         ' in the input folder.
                         If UCase(ex.Message) Like "*DUPLICAR*" Then
-                            System.IO.File.Copy(arquivoImportar, caminho & "\XMLs Importados\" & ano_mes & "\" & Split(arquivoImportar, "\")(4), True)
+                            System.IO.File.Copy(arquivoImportar, caminho & "\XMLs Importados\" & ano_mes & "\" & Path.GetFileName(arquivoImportar), True)
 
                             System.IO.File.Delete(arquivoImportar)
                         Else
