@@ -21,7 +21,7 @@ Module GalrovioMod
     ''' 0 for DBNull, Nothing or non-numeric text.
     ''' </summary>
     Public Function mCInt(valor As Object) As Integer
-        If IsDBNull(valor) OrElse Not IsNumeric(valor) Then Return 0
+        If Not IsNumeric(valor) Then Return 0
         Return CInt(valor)
     End Function
 
@@ -29,7 +29,7 @@ Module GalrovioMod
     ''' 0 for DBNull, Nothing or non-numeric text; text is read in the current culture.
     ''' </summary>
     Public Function mCDec(valor As Object) As Decimal
-        If IsDBNull(valor) OrElse Not IsNumeric(valor) Then Return 0
+        If Not IsNumeric(valor) Then Return 0
         Return CDec(valor)
     End Function
 End Module

@@ -93,7 +93,6 @@ Namespace SimMasterIntegration
                 Dim invoiceId = executa(conexao, "SELECT id FROM invoice WHERE integrationid=@p0 AND licensed_id=@p1", integrationId, licensedId)
                 If invoiceId Is Nothing Then Throw New Exception("Nota não encontrada: " & integrationId)
                 executa(conexao, "INSERT INTO invoice_validation (invoice_id, validated) VALUES (@p0, true)", invoiceId)
-                executa(conexao, "UPDATE invoice SET validated=true WHERE id=@p0", invoiceId)
                 If executa(conexao, "SELECT forceorderautocreation AND EXISTS (SELECT 1 FROM client c WHERE c.inscription=i.clientinscriptiononclient AND c.validated) FROM invoice i WHERE id=@p0", invoiceId) Then
                     Dim orderId = executa(conexao, "INSERT INTO orders (licensed_id, clientinscriptiononclient) SELECT licensed_id, clientinscriptiononclient FROM invoice WHERE id=@p0 RETURNING id", invoiceId)
                     executa(conexao, "INSERT INTO order_item (order_id, producteanonclient, amount) SELECT @p0, producteanonclient, amount FROM invoice_item WHERE invoice_id=@p1 ORDER BY id", orderId, invoiceId)
