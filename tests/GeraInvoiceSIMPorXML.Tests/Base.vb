@@ -7,10 +7,6 @@ Imports System.Text.RegularExpressions
 Module Base
     Public ReadOnly pasta As String = ConfigurationManager.AppSettings("caminho")
 
-    Sub Executa(sql As String)
-        ConexaoDB.executaNonQuery(sql)
-    End Sub
-
     ''' <summary>
     ''' Every value of every row, joined with "|".
     ''' </summary>
@@ -33,10 +29,10 @@ Module Base
     ''' Empty tables and folders, with licensee 7 and one product of the brand.
     ''' </summary>
     Sub Limpa()
-        Executa("TRUNCATE licensed, licensed_filiais, product, sim_cfop_de_para_dev, chaves_xml, client, invoice, invoice_item, " &
+        executaNonQuery("TRUNCATE licensed, licensed_filiais, product, sim_cfop_de_para_dev, chaves_xml, client, invoice, invoice_item, " &
                 "invoice_validation, orders, order_item, invoice_orders, invoice_item_order_item RESTART IDENTITY")
-        Executa("INSERT INTO licensed (id, name, cnpj, token) VALUES (7, 'Licenciado Sete', '12345678000199', 'tok7')")
-        Executa("INSERT INTO product (ean) VALUES ('7890000000011')")
+        executaNonQuery("INSERT INTO licensed (id, name, cnpj, token) VALUES (7, 'Licenciado Sete', '12345678000199', 'tok7')")
+        executaNonQuery("INSERT INTO product (ean) VALUES ('7890000000011')")
         If Directory.Exists(pasta) Then Directory.Delete(pasta, True)
         Directory.CreateDirectory(pasta & "/XMLs Importar")
         Directory.CreateDirectory(pasta & "/Logs")

@@ -16,7 +16,7 @@ Public Class Testes
 
     <Fact>
     Public Sub ExecucaoCompletaArquivaEnviaNotasEConclui()
-        Executa("INSERT INTO sim_cfop_de_para_dev (cfop_de, cfop_para) VALUES ('5202', '1202')")
+        executaNonQuery("INSERT INTO sim_cfop_de_para_dev (cfop_de, cfop_para) VALUES ('5202', '1202')")
         File.WriteAllText(pasta & "/XMLs Importar/venda.xml", Nfe(1, "12345678000199", "<CNPJ>98765432000155</CNPJ>",
                           Item("7890000000011", "ESCOVA GALROVIO", "12.50") & Item("7891111111111", "PENTE OUTRA", "3.00")))
         File.WriteAllText(pasta & "/XMLs Importar/devolucao.xml", Nfe(2, "44444444000144", "<CNPJ>12345678000199</CNPJ>",
@@ -35,7 +35,7 @@ Public Class Testes
 
     <Fact>
     Public Sub ExecucaoLeNotaSemNamespaceERegistraTokenDesconhecido()
-        Executa("INSERT INTO licensed (id, name, cnpj) VALUES (3, 'Sem Token', '33333333000133')")
+        executaNonQuery("INSERT INTO licensed (id, name, cnpj) VALUES (3, 'Sem Token', '33333333000133')")
         File.WriteAllText(pasta & "/XMLs Importar/a.xml", Nfe(1, "33333333000133", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50")))
         File.WriteAllText(pasta & "/XMLs Importar/b.xml", "<infNFe Id=""NFe" & Chave(2) & """ versao=""4.00"">" &
                           Corpo("12345678000199", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50")) & "</infNFe>")
@@ -49,7 +49,7 @@ Public Class Testes
 
     <Fact>
     Public Sub ImportarChavesDeixaCnpjDesconhecidoEArquivaDevolucaoDeFilial()
-        Executa("INSERT INTO licensed_filiais (licensed_id, codigo_filial, cnpj) VALUES (7, '002', '12.345.678/0002-80')")
+        executaNonQuery("INSERT INTO licensed_filiais (licensed_id, codigo_filial, cnpj) VALUES (7, '002', '12.345.678/0002-80')")
         Dim desconhecida = Nfe(1, "11111111000111", "<CNPJ>22222222000122</CNPJ>", Item("7890000000011", "GALROVIO", "12.50"))
         File.WriteAllText(pasta & "/XMLs Importar/a.xml", desconhecida)
         File.WriteAllText(pasta & "/XMLs Importar/b.xml", Nfe(2, "44444444000144", "<CNPJ>12345678000280</CNPJ>", Item("7890000000011", "GALROVIO", "12.50")))
@@ -65,9 +65,9 @@ Public Class Testes
 
     <Fact>
     Public Sub GeraPedidosAutomaticosLigaItensDaNotaAoPedido()
-        Executa("INSERT INTO client (inscription, validated) VALUES ('C1', false)")
-        Executa("INSERT INTO invoice (licensed_id, integrationid, clientinscriptiononclient, date, forceorderautocreation) VALUES (7, 'I1', 'C1', '2024-05-01', false)")
-        Executa("INSERT INTO invoice_item (invoice_id, producteanonclient, amount) VALUES (1, 'B', 3), (1, 'A', 2)")
+        executaNonQuery("INSERT INTO client (inscription, validated) VALUES ('C1', false)")
+        executaNonQuery("INSERT INTO invoice (licensed_id, integrationid, clientinscriptiononclient, date, forceorderautocreation) VALUES (7, 'I1', 'C1', '2024-05-01', false)")
+        executaNonQuery("INSERT INTO invoice_item (invoice_id, producteanonclient, amount) VALUES (1, 'B', 3), (1, 'A', 2)")
 
         frmIntegracao.geraPedidosAutomaticos(7, NovoLog(), "tok7")
 
@@ -90,7 +90,7 @@ Public Class Testes
 
     <Fact>
     Public Sub ImportarXMLSomaPartilhaDoIcmsEPegaCodigoDaFilial()
-        Executa("INSERT INTO licensed_filiais (licensed_id, codigo_filial, cnpj) VALUES (7, '002', '12.345.678/0002-80')")
+        executaNonQuery("INSERT INTO licensed_filiais (licensed_id, codigo_filial, cnpj) VALUES (7, '002', '12.345.678/0002-80')")
         Dim partilha = "<ICMSUFDest><vICMSUFDest>5.00</vICMSUFDest><vICMSUFRemet>0.50</vICMSUFRemet><vFCPUFDest>1.00</vFCPUFDest></ICMSUFDest>"
 
         Dim nota = importarXML(Nfe(1, "12345678000280", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50", "5102", partilha)),
@@ -102,8 +102,8 @@ Public Class Testes
 
     <Fact>
     Public Sub ImportarXMLTrocaPartesDaNotaDoLicenciadoParaFilialComCfopDeDevolucao()
-        Executa("INSERT INTO licensed_filiais (licensed_id, codigo_filial, cnpj) VALUES (7, '002', '12.345.678/0002-80')")
-        Executa("INSERT INTO sim_cfop_de_para_dev (cfop_de, cfop_para) VALUES ('5202', '1202')")
+        executaNonQuery("INSERT INTO licensed_filiais (licensed_id, codigo_filial, cnpj) VALUES (7, '002', '12.345.678/0002-80')")
+        executaNonQuery("INSERT INTO sim_cfop_de_para_dev (cfop_de, cfop_para) VALUES ('5202', '1202')")
 
         Dim nota = importarXML(Nfe(1, "12345678000199", "<CNPJ>12345678000280</CNPJ>", Item("7890000000011", "GALROVIO", "12.50", "5202")),
                                Chave(1), eans, NovoLog(), 7, 1, frmIntegracao.getFiliais(7), False, "12345678000199")
@@ -113,11 +113,11 @@ Public Class Testes
 
     <Fact>
     Public Sub ImportarXMLIdentificaDestinoNoExteriorPeloNomeOuPorInscricao9999()
-        Executa("INSERT INTO client (inscription, corporatename, state) VALUES ('EX0001', 'ACME LTD', 'EX'), ('99990700000012', 'OUTRO', 'EX')")
+        executaNonQuery("INSERT INTO client (inscription, corporatename, state) VALUES ('EX0001', 'ACME LTD', 'EX'), ('99990700000012', 'OUTRO', 'EX')")
         Dim xml = Nfe(1, "12345678000199", "", Item("7890000000011", "GALROVIO", "12.50"), "EX")
 
         Dim achado = importarXML(xml, Chave(1), eans, NovoLog(), 7, frmIntegracao.getMaiorExp(7), semFiliais, False, "12345678000199")
-        Executa("UPDATE client SET corporatename='OUTRA' WHERE inscription='EX0001'")
+        executaNonQuery("UPDATE client SET corporatename='OUTRA' WHERE inscription='EX0001'")
         Dim novo = importarXML(xml, Chave(1), eans, NovoLog(), 7, frmIntegracao.getMaiorExp(7), semFiliais, False, "12345678000199")
 
         Assert.Equal("EX0001", achado.cnpjDest)
