@@ -622,10 +622,12 @@ Public Class frmIntegracao
                 incrementaLog(arquivo, "[" & Now & "] " & "Realizada limpeza de validações e marcação de item para geração de pedido." & vbCrLf)
 
                 Dim clienteValidado = False
+                Dim classificacao As Object = DBNull.Value
 
-                strSQL = "SELECT validated FROM client WHERE inscription=" & cSQLString(item.Value)
+                strSQL = "SELECT validated, classification_id FROM client WHERE inscription=" & cSQLString(item.Value)
                 Using r As IDataReader = getReader(conexao, strSQL)
                     While r.Read()
+                        classificacao = r("classification_id")
 
                         If Not IsDBNull(r("validated")) Then
                             ' validated is read as Boolean and compared with the text "True".
@@ -638,26 +640,27 @@ Public Class frmIntegracao
                 End Using
                 If Not clienteValidado Then
                     ' A client not yet validated is marked validated, with classification_id 74,
-                    ' only for the revalidation call. Afterwards only validated is set back to
-                    ' 'f'; classification_id keeps 74. If revalidateInvoice throws, the reset is
-                    ' skipped and the client stays validated.
+                    ' only for the revalidation call. Afterwards, or when it fails, validated is
+                    ' set back to 'f' and classification_id to the value read above.
                     strSQL = "UPDATE client set validated='t', classification_id=74 WHERE inscription=" & cSQLString(item.Value)
                     cmd.CommandText = strSQL
                     cmd.ExecuteNonQuery()
                 End If
 
-                ' Errors from here on are swallowed and not logged, so the next invoice is still
-                ' processed. The steps above this Try are outside it; if they throw, order
-                ' generation ends for all remaining licensees.
+                ' Errors from here on are logged, and the next invoice is still processed. The
+                ' steps above this Try are outside it; if they throw, order generation ends for
+                ' all remaining licensees.
                 Try
                     incrementaLog(arquivo, "[" & Now & "] " & "Iniciando revalidaçào da nota e geração de pedido." & vbCrLf)
 
                     cliente.revalidateInvoice(token, item.Key)
                     incrementaLog(arquivo, "[" & Now & "] " & "Revalidação e geração finalizadas." & vbCrLf)
                     If Not clienteValidado Then
-                        strSQL = "UPDATE client set validated='f' WHERE inscription=" & cSQLString(item.Value)
+                        strSQL = "UPDATE client set validated='f', classification_id=@classificacao WHERE inscription=" & cSQLString(item.Value)
                         cmd.CommandText = strSQL
+                        cmd.Parameters.AddWithValue("classificacao", classificacao)
                         cmd.ExecuteNonQuery()
+                        cmd.Parameters.Clear()
                     End If
 
                     ' buscando order criado
@@ -719,7 +722,15 @@ Public Class frmIntegracao
 
                     End If
                 Catch ex As Exception
-
+                    incrementaLog(arquivo, "[" & Now & "] Erro: " & ex.Message & vbCrLf)
+                    cmd.Parameters.Clear()
+                    If Not clienteValidado Then
+                        strSQL = "UPDATE client set validated='f', classification_id=@classificacao WHERE inscription=" & cSQLString(item.Value)
+                        cmd.CommandText = strSQL
+                        cmd.Parameters.AddWithValue("classificacao", classificacao)
+                        cmd.ExecuteNonQuery()
+                        cmd.Parameters.Clear()
+                    End If
                 End Try
             Next
         End Using
@@ -938,14 +949,14 @@ Public Class frmIntegracao
                         System.IO.File.Delete(arquivoImportar)
                     Catch ex As Exception
                         ' An insert rejected with a message containing "DUPLICAR" is treated as an
-                        ' already stored key, and the file is moved anyway. Other errors leave it
-                        ' in the input folder.
+                        ' already stored key, and the file is moved anyway. Other errors are logged
+                        ' and leave it in the input folder.
                         If UCase(ex.Message) Like "*DUPLICAR*" Then
                             System.IO.File.Copy(arquivoImportar, caminho & "\XMLs Importados\" & ano_mes & "\" & Path.GetFileName(arquivoImportar), True)
 
                             System.IO.File.Delete(arquivoImportar)
                         Else
-
+                            incrementaLog(arquivo, "[" & Now & "] Erro ao importar o arquivo " & arquivoImportar & ": " & ex.Message & vbCrLf)
                         End If
                     End Try
                 Catch ex As Exception

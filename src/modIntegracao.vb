@@ -139,7 +139,10 @@ Module modIntegracao
             nota.cnpjTransp = document.SelectSingleNode("infNFe/transp/transporta/CNPJ").InnerText
         Catch ex As Exception
         End Try
-        nota.infAdicional = document.SelectSingleNode("infNFe/infAdic/infCpl").InnerText
+        Try
+            nota.infAdicional = document.SelectSingleNode("infNFe/infAdic/infCpl").InnerText
+        Catch ex As Exception
+        End Try
 
         ' vFrete is required here; dot decimals are swapped for a comma as with the item values.
         nota.valorFrete = mCDec(document.SelectSingleNode("infNFe/total/ICMSTot/vFrete").InnerText.ToString().Replace(".", ","))
@@ -213,7 +216,7 @@ Module modIntegracao
                     item.cofins = mCDec(Replace(document.SelectSingleNode("infNFe/det[" & i & "]/imposto/COFINS/COFINSOutr/vCOFINS").InnerText, ".", ","))
                 End Try
                 Try
-                    item.desconto = mCDec(Replace(document.SelectSingleNode("infNFe/det[" & i & "]/prod/xDesc").InnerText, ".", ","))
+                    item.desconto = mCDec(Replace(document.SelectSingleNode("infNFe/det[" & i & "]/prod/vDesc").InnerText, ".", ","))
                 Catch ex As Exception
 
                 End Try
@@ -624,7 +627,7 @@ Module modIntegracao
             End If
 
             item.icms = mCDec(pegaValorICMS(sICMS, node, nav, i, ns1))
-            item.st = mCDec(pegaValorICMSST(sICMS, node, nav, i, ns1))
+            item.st = mCDec(Replace(pegaValorICMSST(sICMS, node, nav, i, ns1), ".", ","))
             item.icmsDeson = mCDec(Replace(pegaValorICMSDeson(sICMS, node, nav, i, ns1), ".", ","))
 
             node = nav.SelectSingleNode("//nfe:infNFe/nfe:det[" & i & "]/nfe:imposto/nfe:IPI/nfe:IPITrib/nfe:vIPI", ns1)

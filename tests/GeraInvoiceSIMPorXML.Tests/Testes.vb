@@ -34,17 +34,18 @@ Public Class Testes
     End Sub
 
     <Fact>
-    Public Sub ExecucaoLeNotaSemNamespaceERegistraTokenDesconhecido()
+    Public Sub ExecucaoPulaNotaVaziaLeNotaSemNamespaceERegistraTokenDesconhecido()
         executaNonQuery("INSERT INTO licensed (id, name, cnpj) VALUES (3, 'Sem Token', '33333333000133')")
+        executaNonQuery("INSERT INTO chaves_xml (licensed_id, chave, data_emissao, xml, importado, devolucao) VALUES (7, 'vazia', '2025-03-10', '', false, false)")
         File.WriteAllText(pasta & "/XMLs Importar/a.xml", Nfe(1, "33333333000133", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50")))
         File.WriteAllText(pasta & "/XMLs Importar/b.xml", "<infNFe Id=""NFe" & Chave(2) & """ versao=""4.00"">" &
-                          Corpo("12345678000199", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50")) & "</infNFe>")
+                          Corpo("12345678000199", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50")).Replace("<infAdic><infCpl>obs</infCpl></infAdic>", "") & "</infNFe>")
 
         Dim saida = RodaPrograma()
 
         Assert.Contains("Erro ao gerar as notas.", saida)
         Assert.EndsWith("Importação concluída", saida.TrimEnd())
-        Assert.Equal(Chave(2) & "|7|98765432000155|1.50", Consulta("SELECT n.eletronickey, n.licensed_id, n.clientinscriptiononclient, i.ipi::text FROM invoice n JOIN invoice_item i ON i.invoice_id=n.id"))
+        Assert.Equal(Chave(2) & "|7|98765432000155|1.50|2.5", Consulta("SELECT n.eletronickey, n.licensed_id, n.clientinscriptiononclient, i.ipi::text, i.discount::text FROM invoice n JOIN invoice_item i ON i.invoice_id=n.id"))
     End Sub
 
     <Fact>
@@ -65,7 +66,7 @@ Public Class Testes
 
     <Fact>
     Public Sub GeraPedidosAutomaticosLigaItensDaNotaAoPedido()
-        executaNonQuery("INSERT INTO client (inscription, validated) VALUES ('C1', false)")
+        executaNonQuery("INSERT INTO client (inscription, validated, classification_id) VALUES ('C1', false, 5)")
         executaNonQuery("INSERT INTO invoice (licensed_id, integrationid, clientinscriptiononclient, date, forceorderautocreation) VALUES (7, 'I1', 'C1', '2024-05-01', false)")
         executaNonQuery("INSERT INTO invoice_item (invoice_id, producteanonclient, amount) VALUES (1, 'B', 3), (1, 'A', 2)")
 
@@ -73,7 +74,7 @@ Public Class Testes
 
         Assert.Equal("A|2|A|2|B|3|B|3", Consulta("SELECT ii.producteanonclient, ii.amount, oi.producteanonclient, oi.amount FROM invoice_item_order_item l " &
                                                  "JOIN invoice_item ii ON ii.id=l.invoice_item_id JOIN order_item oi ON oi.id=l.orderitems_id ORDER BY 1"))
-        Assert.Equal("False|74", Consulta("SELECT validated, classification_id FROM client"))
+        Assert.Equal("False|5", Consulta("SELECT validated, classification_id FROM client"))
     End Sub
 
     <Fact>
@@ -89,15 +90,15 @@ Public Class Testes
     End Sub
 
     <Fact>
-    Public Sub ImportarXMLSomaPartilhaDoIcmsEPegaCodigoDaFilial()
+    Public Sub ImportarXMLSomaPartilhaDoIcmsLeStEPegaCodigoDaFilial()
         executaNonQuery("INSERT INTO licensed_filiais (licensed_id, codigo_filial, cnpj) VALUES (7, '002', '12.345.678/0002-80')")
         Dim partilha = "<ICMSUFDest><vICMSUFDest>5.00</vICMSUFDest><vICMSUFRemet>0.50</vICMSUFRemet><vFCPUFDest>1.00</vFCPUFDest></ICMSUFDest>"
 
-        Dim nota = importarXML(Nfe(1, "12345678000280", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50", "5102", partilha)),
+        Dim nota = importarXML(Nfe(1, "12345678000280", "<CNPJ>98765432000155</CNPJ>", Item("7890000000011", "GALROVIO", "12.50", "5102", partilha).Replace("</vICMS>", "</vICMS><vICMSST>3.25</vICMSST>")),
                                Chave(1), eans, NovoLog(), 7, 1, frmIntegracao.getFiliais(7), False, "12345678000199")
 
         Assert.Equal("002", nota.filial)
-        Assert.Equal(24.5D, nota.itens(0).icms)
+        Assert.Equal({24.5D, 3.25D}, {nota.itens(0).icms, nota.itens(0).st})
     End Sub
 
     <Fact>
