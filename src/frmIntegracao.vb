@@ -646,6 +646,9 @@ Public Class frmIntegracao
                     cmd.CommandText = strSQL
                     cmd.ExecuteNonQuery()
                 End If
+                strSQL = "UPDATE client set validated='f', classification_id=@classificacao WHERE inscription=" & cSQLString(item.Value)
+                Dim restauraCliente As New NpgsqlCommand(strSQL, conexao)
+                restauraCliente.Parameters.AddWithValue("classificacao", classificacao)
 
                 ' Errors from here on are logged, and the next invoice is still processed. The
                 ' steps above this Try are outside it; if they throw, order generation ends for
@@ -656,11 +659,7 @@ Public Class frmIntegracao
                     cliente.revalidateInvoice(token, item.Key)
                     incrementaLog(arquivo, "[" & Now & "] " & "Revalidação e geração finalizadas." & vbCrLf)
                     If Not clienteValidado Then
-                        strSQL = "UPDATE client set validated='f', classification_id=@classificacao WHERE inscription=" & cSQLString(item.Value)
-                        cmd.CommandText = strSQL
-                        cmd.Parameters.AddWithValue("classificacao", classificacao)
-                        cmd.ExecuteNonQuery()
-                        cmd.Parameters.Clear()
+                        restauraCliente.ExecuteNonQuery()
                     End If
 
                     ' buscando order criado
@@ -723,13 +722,8 @@ Public Class frmIntegracao
                     End If
                 Catch ex As Exception
                     incrementaLog(arquivo, "[" & Now & "] Erro: " & ex.Message & vbCrLf)
-                    cmd.Parameters.Clear()
                     If Not clienteValidado Then
-                        strSQL = "UPDATE client set validated='f', classification_id=@classificacao WHERE inscription=" & cSQLString(item.Value)
-                        cmd.CommandText = strSQL
-                        cmd.Parameters.AddWithValue("classificacao", classificacao)
-                        cmd.ExecuteNonQuery()
-                        cmd.Parameters.Clear()
+                        restauraCliente.ExecuteNonQuery()
                     End If
                 End Try
             Next
