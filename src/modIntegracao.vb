@@ -8,7 +8,6 @@ Module modIntegracao
     ''' Declared at module level, so every function here overwrites it.
     ''' </summary>
     Dim strSQL As String
-    Dim apiKey As String = "YOUR_API_KEY"
     ''' <summary>
     ''' Reads a note whose root element is infNFe with no namespace. The paths start at the document
     ''' root and use no namespace manager. A missing required element surfaces as a
@@ -102,7 +101,7 @@ Module modIntegracao
         If dicFiliais.ContainsKey(nota.cnpjEmit) Or nota.cnpjEmit = cnpjLicenciado Then
             If dicFiliais.ContainsKey(nota.cnpjDest) Or nota.cnpjDest = cnpjLicenciado Then
                 Dim sCFOP As String = ""
-                sCFOP = document.SelectSingleNode("infNFe/det[" & 1 & "]/prod/CFOP").InnerText & ""
+                sCFOP = document.SelectSingleNode("infNFe/det[1]/prod/CFOP").InnerText & ""
                 If getCFOPDevolucao(sCFOP) <> "" Then
                     devolucao = True
                 End If
@@ -430,7 +429,7 @@ Module modIntegracao
         If dicFiliais.ContainsKey(nota.cnpjEmit) Or nota.cnpjEmit = cnpjLicenciado Then
             If dicFiliais.ContainsKey(nota.cnpjDest) Or nota.cnpjDest = cnpjLicenciado Then
                 Dim sCFOP As String = ""
-                node = nav.SelectSingleNode("//nfe:infNFe/nfe:det[" & 1 & "]/nfe:prod/nfe:CFOP", ns1)
+                node = nav.SelectSingleNode("//nfe:infNFe/nfe:det[1]/nfe:prod/nfe:CFOP", ns1)
                 If node IsNot Nothing Then
                     sCFOP = node.InnerXml
                 Else
@@ -498,7 +497,7 @@ Module modIntegracao
         End If
 
         node = nav.SelectSingleNode("//nfe:infNFe/nfe:total/nfe:ICMSTot/nfe:vFrete", ns1)
-        nota.valorFrete = mCDec(node.InnerXml.ToString().ToString().Replace(".", ","))
+        nota.valorFrete = mCDec(node.InnerXml.ToString().Replace(".", ","))
 
         Dim Parar As Boolean = False
         Dim i As Integer = 0
@@ -614,7 +613,7 @@ Module modIntegracao
                 If node IsNot Nothing Then
                     item.cofins = mCDec(Replace(node.InnerXml.ToString(), ".", ","))
                 Else
-                    item.cofins = CDbl("0")
+                    item.cofins = 0
                 End If
 
             End If
