@@ -153,9 +153,6 @@ Public Class frmIntegracao
                     notaFiscal = Nothing
                     invoiceMaster = Nothing
 
-                    notaFiscal = Nothing
-                    invoiceMaster = Nothing
-
 
                     incrementaLog(arquivo, "[" & Now & "] Iniciando leitura do xml" & vbCrLf)
                     Dim devolucao = False
@@ -547,7 +544,6 @@ Public Class frmIntegracao
                 While r.Read()
                     dic.Add(r("chave") & "", r("xml") & "")
                     If r("devolucao") & "" = "True" Then
-                        dicDevolucoes.Add(r("chave") & "")
                         dicDevolucoes.Add(r("chave") & "")
                     End If
 
