@@ -50,17 +50,14 @@ Public Class frmIntegracao
         Dim dataHora As String = Now
         ' Colons are not allowed in Windows file names. The stripped timestamp gives each run its
         ' own log file.
-        dataHora = GalrovioMod.cTimeStampSQL(dataHora).ToString.Replace("'", "").Replace(":", "").Replace("-", "")
+        dataHora = GalrovioMod.cTimeStampSQL(dataHora).Replace("'", "").Replace(":", "").Replace("-", "")
 
         Dim arquivo As String = caminho & "\Logs\LogImportaXMLs " & dataHora & ".txt"
         Dim logInicial As String = "[" & Now & "] Inicialização" & vbCrLf
         Try
-            Dim fileName As String = "LogImportaXMLs " & dataHora & ".txt"
-            Dim pathToWrite As String = System.IO.Path.Combine(caminho & "\Logs", fileName)
-
             ' incrementaLog never creates the file, so this write is what enables all later
             ' logging.
-            System.IO.File.WriteAllText(pathToWrite, logInicial)
+            System.IO.File.WriteAllText(arquivo, logInicial)
         Catch ex As Exception
 
         End Try
@@ -795,12 +792,7 @@ Public Class frmIntegracao
                 System.IO.Directory.CreateDirectory(destino)
             End If
 
-            Dim c As Integer = 0
-            Dim r As Integer = 0
-
             For Each arquivoImportar In listaArquivos
-                c += 1
-
                 Try
                     Dim doc As New XmlDocument
 
@@ -820,15 +812,13 @@ Public Class frmIntegracao
                     Dim dataEmissao As Date
                     Dim navigator As XPath.XPathNavigator = doc.CreateNavigator()
                     Dim namespaces As New XmlNamespaceManager(doc.NameTable)
-                    Dim namespaces2 As New XmlNamespaceManager(doc.NameTable)
                     Dim selectedNode As XPath.XPathNavigator
                     Dim devolucao As String = "f"
 
                     Try
-                        namespaces.AddNamespace("nfeProc", "http://www.portalfiscal.inf.br/nfe")
-                        namespaces2.AddNamespace("nfe", "http://www.portalfiscal.inf.br/nfe")
+                        namespaces.AddNamespace("nfe", "http://www.portalfiscal.inf.br/nfe")
 
-                        selectedNode = navigator.SelectSingleNode("//nfe:infNFe", namespaces2)
+                        selectedNode = navigator.SelectSingleNode("//nfe:infNFe", namespaces)
 
                         ' The key is the first quoted attribute value of infNFe with at least 44
                         ' characters. For <infnfe versao="4.00" id="nfe...">, the split puts
@@ -840,12 +830,12 @@ Public Class frmIntegracao
                             chave = selectedNode.OuterXml.ToLower.Split("""")(3).Substring(3, 44)
                         End If
 
-                        selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:ide/nfe:dhEmi", namespaces2)
+                        selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:ide/nfe:dhEmi", namespaces)
 
                         ' dhEmi is converted implicitly from its text to Date.
                         dataEmissao = selectedNode.InnerXml.ToString
 
-                        selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:emit/nfe:CNPJ", namespaces2)
+                        selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:emit/nfe:CNPJ", namespaces)
 
                         cnpjEmpresa = selectedNode.InnerXml.ToString
                         ' The destination id is the CNPJ, else the CPF. With neither, only a
@@ -854,18 +844,18 @@ Public Class frmIntegracao
                         ' other UF, cnpjFilial stays Nothing.
                         Try
                             Try
-                                selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:CNPJ", namespaces2)
+                                selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:CNPJ", namespaces)
                                 cnpjFilial = selectedNode.InnerXml.ToString
 
                             Catch exCnpj As Exception
-                                selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:CPF", namespaces2)
+                                selectedNode = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:CPF", namespaces)
                                 cnpjFilial = selectedNode.InnerXml.ToString
                             End Try
                         Catch cnpjexe As Exception
-                            Dim est = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:enderDest/nfe:UF", namespaces2).InnerXml.ToString
+                            Dim est = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:enderDest/nfe:UF", namespaces).InnerXml.ToString
                             If est = "EX" Then
                                 Dim cnpjExp As String = ""
-                                Dim nomeCliente As String = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:xNome", namespaces2).InnerXml.ToString()
+                                Dim nomeCliente As String = navigator.SelectSingleNode("//nfe:infNFe/nfe:dest/nfe:xNome", namespaces).InnerXml.ToString()
                                 strSQL = "SELECT inscription FROM client WHERE state='EX' AND UPPER(corporatename)=" & GalrovioMod.cSQLString(UCase(nomeCliente))
                                 Using rExp As IDataReader = getReader(conexao, strSQL)
                                     While rExp.Read
