@@ -19,7 +19,7 @@ Public Class frmIntegracao
     Dim listaNomeLicenciados As New Dictionary(Of Integer, String)
     Dim listaCNPJLicenciados As New Dictionary(Of Integer, String)
     Dim listaEans As New List(Of String)
-    Dim dicDevolucoes As New List(Of String)
+    Dim listaDevolucoes As New List(Of String)
     Public Property tipoConexao As String = ""
 
     Private Sub frmIntegracao_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -115,8 +115,8 @@ Public Class frmIntegracao
 
 
                 ' This must run before getChavesImportar, which appends this licensee's return
-                ' keys to dicDevolucoes.
-                dicDevolucoes.Clear()
+                ' keys to listaDevolucoes.
+                listaDevolucoes.Clear()
                 dic = getChavesImportar(licenciado.Key)
 
                 ' ****4 Buscar xmls pendentes para integrar dos licenciados
@@ -153,7 +153,7 @@ Public Class frmIntegracao
 
                     incrementaLog(arquivo, "[" & Now & "] Iniciando leitura do xml" & vbCrLf)
                     Dim devolucao = False
-                    If dicDevolucoes.Contains(item.Key) Then
+                    If listaDevolucoes.Contains(item.Key) Then
                         devolucao = True
                     End If
 
@@ -541,7 +541,7 @@ Public Class frmIntegracao
                 While r.Read()
                     dic.Add(r("chave") & "", r("xml") & "")
                     If r("devolucao") & "" = "True" Then
-                        dicDevolucoes.Add(r("chave") & "")
+                        listaDevolucoes.Add(r("chave") & "")
                     End If
 
                 End While
